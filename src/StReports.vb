@@ -312,6 +312,7 @@ Public Function QASaleReportByDept(ByVal ShowGroup As Boolean, ByRef ResultStrin
         ResultString2 = MyStr2.ToString
 
     End If
+    Return dtResult
 
 End Function
 
@@ -506,6 +507,7 @@ Public Function QASaleReportByPLU(ByVal ShowGroup As Boolean, ByRef ResultString
         MyStr = MyStr.Append("</tr>")
 
         ResultString = MyStr.ToString
+        Return dtResult
 
     End If
 
