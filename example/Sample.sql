@@ -1,0 +1,23 @@
+-- A few rows of one shop (ShopID 1) in December 2026, for trying the example.
+INSERT INTO Property VALUES (1, 1);
+INSERT INTO ProductLevel VALUES (1, 1);
+INSERT INTO Staffs VALUES (1, 'S01', 'Anna', 'Lee');
+INSERT INTO DocumentType VALUES (8, 1, 0, 1, 'Receipt', 'RC', 0, 0), (10, 1, 0, 1, 'Beginning Stock', 'BG', 1, 1), (1, 1, 0, 1, 'Receive Order', 'RO', 1, 1), (3, 1, 0, 1, 'Usage', 'US', -1, 1);
+INSERT INTO ProductGroup VALUES (1, 'F', 'Food'), (2, 'D', 'Drink');
+INSERT INTO ProductDept VALUES (1, 1, 'F1', 'Noodles'), (2, 2, 'D1', 'Coffee');
+INSERT INTO Products VALUES (1, 'P001', 'Pad Thai', 1), (2, 'P002', 'Latte', 2);
+INSERT INTO PayType VALUES (1, 'Cash', 1, 1, 0), (2, 'Credit Card', 1, 1, 0);
+INSERT INTO CreditCardType VALUES (1, 'Visa');
+INSERT INTO OrderTransaction VALUES (1, 1, 1, 1, 1, 8, '2026-12-05', 2, 1, 12, 2026, 1, '2026-12-05 12:30:00', 2, 10, 0.7, 0), (2, 1, 1, 1, 1, 8, '2026-12-06', 2, 2, 12, 2026, 1, '2026-12-06 19:05:00', 1, 0, 0, 0);
+INSERT INTO OrderDetail VALUES (1, 1, 1, 1, NULL, 0, 1, 2), (1, 1, 2, 2, NULL, 0, 1, 1), (2, 1, 1, 2, NULL, 0, 1, 2);
+INSERT INTO OrderDiscountDetail VALUES (1, 1, 1, 120, 110), (1, 1, 2, 60, 60), (2, 1, 1, 120, 120);
+INSERT INTO PayDetail VALUES (1, 1, 1, NULL, NULL, NULL, NULL, 180.7, 0, 11.8), (2, 1, 2, 1, '4111-XXXX', 8, 2028, 120, 0, 7.85);
+INSERT INTO DocumentTypeGroup VALUES (1, 'Receive', 1, 1, 0), (2, 'Usage', -1, 0, 1);
+INSERT INTO DocumentTypeGroupValue VALUES (1, 1), (2, 3);
+INSERT INTO MaterialGroup VALUES (1, 'DRY', 'Dry Goods');
+INSERT INTO MaterialDept VALUES (1, 1, 'RICE');
+INSERT INTO UnitSmall VALUES (1, 'kg');
+INSERT INTO Materials VALUES (1, 'M001', 'Rice Noodles', 1, 1), (2, 'M002', 'Coffee Beans', 1, 1);
+INSERT INTO Vendors VALUES (1, 1, 1, 'Siam Foods');
+INSERT INTO Document VALUES (1, 1, 1, 10, 2, '2026-12-01', 12, 2026, 1, NULL, NULL, NULL, NULL, 1, 1, '2026-12-01 08:00:00', '2026-12-01 08:10:00', NULL, NULL), (2, 1, 1, 1, 2, '2026-12-03', 12, 2026, 2, 'INV-77', 1, 1, 1, 1, 1, '2026-12-03 09:00:00', '2026-12-03 09:30:00', NULL, NULL), (3, 1, 1, 3, 2, '2026-12-10', 12, 2026, 3, NULL, NULL, NULL, NULL, 1, 1, '2026-12-10 17:00:00', '2026-12-10 17:05:00', NULL, NULL);
+INSERT INTO DocDetail VALUES (1, 1, 1, 1, 10, 400), (2, 1, 1, 1, 20, 1000), (3, 1, 1, 1, 6, 0);
