@@ -609,7 +609,7 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
         Else
             MyStr = MyStr.Append("<td align=""left"" class=""" & smallText & """>" & "" & "</td>")
         End If
-        If iCreditCardType <> dtTable.Rows(i).Item("CreditCardType") Then
+        If iCreditCardType <> dtTable.Rows(i).Item("CreditCardType") Or iStaffID <> dtTable.Rows(i).Item("StaffID") Then
             MyStr = MyStr.Append("<td align=""left"" class=""" & smallText & """>" & dtTable.Rows(i).Item("CreditCardType").ToString & "</td>")
         Else
             MyStr = MyStr.Append("<td align=""left"" class=""" & smallText & """>" & "" & "</td>")
@@ -705,7 +705,7 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
                 MyStr = MyStr.Append("<td align=""left"" class=""smallboldtext"">" & "" & "</td>")
                 MyStr = MyStr.Append("</tr>")
             Else
-                If dtTable.Rows(i).Item("CreditCardType") <> dtTable.Rows(i + 1).Item("CreditCardType") Then
+                If dtTable.Rows(i).Item("CreditCardType") <> dtTable.Rows(i + 1).Item("CreditCardType") Or dtTable.Rows(i).Item("StaffID") <> dtTable.Rows(i + 1).Item("StaffID") Then
                     MyStr = MyStr.Append("<tr bgColor=""" & "#ebebeb" & """>")
                     MyStr = MyStr.Append("<td align=""left"" class=""smallboldtext"">" & "" & "</td>")
                     MyStr = MyStr.Append("<td align=""left"" class=""smallboldtext"">" & "Total " & dtTable.Rows(i).Item("CreditCardType") & "</td>")

@@ -46,6 +46,19 @@ Public Class PaymentTypeReportTests
     End Sub
 
     <Fact>
+    Public Sub CardTypeTotalClosesAtStaffChangeWhenNextStaffStartsWithSameCardType()
+        Using objCnn = Db.Open(Setup, Sales, "INSERT INTO Property VALUES (1,1); UPDATE PayDetail SET PayTypeID=2,CreditCardType=1 WHERE TransactionID=3")
+            Dim Html As String = Reports.GenPaymentTypeReport("#eeeeee", "#cccccc", 1, 2, StartDate, EndDate, Reports.PaymentTypeReport(Nothing, Nothing, Nothing, 2, StartDate, EndDate, 1, 0, 0, 1, objCnn), objCnn)
+
+            Assert.Equal({"|Visa|RC2612000002|11:00:00|1|80.00|0.00|80.00|0.00|80.00|80.00|4111-8/2028",
+                          "|Total Visa|||1|80.00|0.00|80.00|0.00|80.00|80.00|",
+                          "Total Anna Lee||||3|200.00|10.00|190.00|10.70|200.70|200.70|",
+                          "S02:Ben Chan|Visa|RC2612000003|12:00:00|3|60.00|0.00|60.00|0.00|60.00|60.00|",
+                          "|Total Visa|||3|60.00|0.00|60.00|0.00|60.00|60.00|"}, Db.Rows(Html).Skip(2).Take(5))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ReceiptNumberFollowsFrontSystemTypeAndRunningLength()
         Using objCnn = Db.Open(Setup, "INSERT INTO Property VALUES (1,1);" &
                 "INSERT INTO OrderTransaction VALUES (1,1,5,1,2,8,'2026-12-05',2,45,12,2026,1,'2026-12-05 10:00:00',1,0,0,0);" &
