@@ -795,7 +795,7 @@ Public Function PaymentTypeReport(ByRef ColumnData As DataTable, ByRef PayTypeLi
     End If
 
     objDB.sqlExecute("DROP TABLE IF EXISTS DummySalePaymentSummary", objCnn)
-    objDB.sqlExecute("create table DummySalePaymentSummary (TransactionID int, ComputerID int, CloseComputerID int,SessionID int, PaidStaffID int, PaidTime datetime, NoCustomer smallint, ReceiptID int,ReceiptMonth int, ReceiptYear int, TotalQty decimal(18,4),TotalRetailPrice decimal(18,4),TotalSalePrice decimal(18,4), TotalDiscount decimal(18,4))", objCnn)
+    objDB.sqlExecute("create temporary table DummySalePaymentSummary (TransactionID int, ComputerID int, CloseComputerID int,SessionID int, PaidStaffID int, PaidTime datetime, NoCustomer smallint, ReceiptID int,ReceiptMonth int, ReceiptYear int, TotalQty decimal(18,4),TotalRetailPrice decimal(18,4),TotalSalePrice decimal(18,4), TotalDiscount decimal(18,4))", objCnn)
     objDB.sqlExecute("ALTER TABLE DummySalePaymentSummary ADD PRIMARY KEY (TransactionID,ComputerID)", objCnn)
 
     strSQLStatement = "select a.TransactionID,a.ComputerID,a.CloseComputerID,a.SessionID,a.PaidStaffID,a.PaidTime,NoCustomer,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,SUM(b.Amount) As TotalQty, SUM(c.TotalRetailPrice) AS TotalRetailPrice, SUM(c.SalePrice) As TotalSalePrice, SUM(c.TotalRetailPrice-c.SalePrice) As TotalDiscount  from OrderTransaction a, OrderDetail b, OrderDiscountDetail c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND a.TransactionStatusID=2 AND a.ReceiptID>0 AND b.ProductSetType NOT IN (-1,-3) " & ParamSearch & " group by a.TransactionID,a.ComputerID,a.CloseComputerID,a.SessionID,a.PaidStaffID,a.PaidTime,NoCustomer,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear"
@@ -891,6 +891,9 @@ Public Function StockCardReport(ByVal GroupCode As String, ByVal DeptCode As Str
     GetData = objDB.List(strSQLStatement, objCnn)
 
     strMSGSQL1 = strMSGSQL1 & "<br>" & DateTimeUtil.CurrentDateTime
+
+    objDB.sqlExecute("DROP TABLE IF EXISTS DummyStockCard", objCnn)
+    objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialStandardCost_For_Stock", objCnn)
 
     Return ResultString
 End Function
