@@ -521,7 +521,7 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
     Dim ObjCtl As New BackOfficeClass.Configuration.CCategory
     Dim ObjPre As New BackOfficeClass.Configuration.CPreferences
 
-    Dim dtRcpVoidTitle As DataTable
+    Dim dtRcpTitle As DataTable
     Dim SumResult As Double
     Dim TotalPaySum, TotalDueSum, TotalNetPaySum, SumResult1, SumResult2 As Double
 
@@ -538,10 +538,10 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
 
     Dim TotalFF As Double = 0
 
-    Dim NoBudget As Integer
-    Dim dtBudget As DataTable
+    Dim RunningDigits As Integer
+    Dim dtRunningDigits As DataTable
 
-    Dim PayCurrentCode As String = ""
+    Dim CreditCardInfo As String = ""
 
     Dim dtShopInfo As DataTable = objDB.List("select * from ProductLevel where ProductLevelID=" & ShopID.ToString, objCnn)
     VATTableType = "V"
@@ -551,38 +551,38 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
 
     dtCI = ObjPre.PropertyInfo(1, objCnn)
 
-    dtRcpVoidTitle = ObjCtl.GetDocType(1, 0, 8, 1, objCnn)
-    If dtRcpVoidTitle.Rows.Count > 0 Then
-        If Not IsDBNull(dtRcpVoidTitle.Rows(0).Item("DocumentTypeHeader")) Then
-            iReceiptHeader = dtRcpVoidTitle.Rows(0).Item("DocumentTypeHeader")
+    dtRcpTitle = ObjCtl.GetDocType(1, 0, 8, 1, objCnn)
+    If dtRcpTitle.Rows.Count > 0 Then
+        If Not IsDBNull(dtRcpTitle.Rows(0).Item("DocumentTypeHeader")) Then
+            iReceiptHeader = dtRcpTitle.Rows(0).Item("DocumentTypeHeader")
         End If
     End If
 
-    dtBudget = objDB.List("select * from ProgramPropertyValue where ProgramtypeID = 1 AND PropertyID = 29 AND KeyID = 1", objCnn)
-    If dtBudget.Rows.Count > 0 Then
-        If dtBudget.Rows(0).Item("PropertyValue") > 5 Then
-            NoBudget = dtBudget.Rows(0).Item("PropertyValue")
+    dtRunningDigits = objDB.List("select * from ProgramPropertyValue where ProgramtypeID = 1 AND PropertyID = 29 AND KeyID = 1", objCnn)
+    If dtRunningDigits.Rows.Count > 0 Then
+        If dtRunningDigits.Rows(0).Item("PropertyValue") > 5 Then
+            RunningDigits = dtRunningDigits.Rows(0).Item("PropertyValue")
         End If
     End If
-    PayCurrentCode = ""
+    CreditCardInfo = ""
     Dim iStaffID As Integer = 0
 
     Dim iCreditCardType As String = ""
 
     For i = 0 To dtTable.Rows.Count - 1
         ReceiptTxt = ""
-        PayCurrentCode = ""
+        CreditCardInfo = ""
         If dtCI.Rows(0).Item("FrontSystemType") = 1 Then
-            If NoBudget > 5 Then
-                ReceiptTxt = "Running," & NoBudget.ToString
+            If RunningDigits > 5 Then
+                ReceiptTxt = "Running," & RunningDigits.ToString
             Else
                 If Not IsDBNull(dtTable.Rows(i).Item("DocumentTypeHeader")) Then
                     ReceiptTxt = dtTable.Rows(i).Item("DocumentTypeHeader")
                 End If
             End If
         Else
-            If NoBudget > 5 Then
-                ReceiptTxt = "Running," & NoBudget.ToString
+            If RunningDigits > 5 Then
+                ReceiptTxt = "Running," & RunningDigits.ToString
             Else
                 ReceiptTxt = iReceiptHeader
             End If
@@ -599,7 +599,7 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
         End If
 
         If Not IsDBNull(dtTable.Rows(i).Item("CreditCardNo")) And dtTable.Rows(i).Item("PayTypeID") = 2 Then
-            PayCurrentCode = dtTable.Rows(i).Item("CreditCardNo") + "-" + dtTable.Rows(i).Item("ExpireMonth").ToString + "/" + dtTable.Rows(i).Item("ExpireYear").ToString
+            CreditCardInfo = dtTable.Rows(i).Item("CreditCardNo") + "-" + dtTable.Rows(i).Item("ExpireMonth").ToString + "/" + dtTable.Rows(i).Item("ExpireYear").ToString
         End If
 
         MyStr = MyStr.Append("<tr>")
@@ -626,7 +626,7 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
         MyStr = MyStr.Append("<td align=""right"" class=""" & smallText & """>" & Format(dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("TotalDiscount") + dtTable.Rows(i).Item("ServiceCharge"), "##,##0.00") & "</td>")
 
         MyStr = MyStr.Append("<td align=""right"" class=""" & smallText & """>" & Format(dtTable.Rows(i).Item("TotalPay"), "##,##0.00") & "</td>")
-        MyStr = MyStr.Append("<td align=""left"" class=""" & smallText & """>" & PayCurrentCode & "</td>")
+        MyStr = MyStr.Append("<td align=""left"" class=""" & smallText & """>" & CreditCardInfo & "</td>")
 
         MyStr = MyStr.Append("</tr>")
 
