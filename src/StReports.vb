@@ -522,8 +522,8 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
     Dim ObjPre As New BackOfficeClass.Configuration.CPreferences
 
     Dim dtRcpTitle As DataTable
-    Dim SumResult As Double
-    Dim TotalPaySum, TotalDueSum, TotalNetPaySum, SumResult1, SumResult2 As Double
+    Dim SumServiceCharge As Double
+    Dim TotalDueSum, TotalDueSum1, TotalDueSum2, SumServiceCharge1, SumServiceCharge2 As Double
 
     Dim i As Integer
     Dim MyStr As New StringBuilder
@@ -634,24 +634,24 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
         SumTotalPrice1 = SumTotalPrice1 + dtTable.Rows(i).Item("TotalRetailPrice")
         SumTotalDiscount1 = SumTotalDiscount1 + dtTable.Rows(i).Item("TotalDiscount")
         TotalNetPrice1 = TotalNetPrice1 + (dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("TotalDiscount"))
-        SumResult1 = SumResult1 + dtTable.Rows(i).Item("ServiceCharge")
-        TotalDueSum = TotalDueSum + (dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("TotalDiscount") + dtTable.Rows(i).Item("ServiceCharge"))
+        SumServiceCharge1 = SumServiceCharge1 + dtTable.Rows(i).Item("ServiceCharge")
+        TotalDueSum1 = TotalDueSum1 + (dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("TotalDiscount") + dtTable.Rows(i).Item("ServiceCharge"))
         SumTotalPay1 = SumTotalPay1 + dtTable.Rows(i).Item("TotalPay")
 
         SumNetCustomer = SumNetCustomer + dtTable.Rows(i).Item("NoCustomer")
         SumTotalPrice2 = SumTotalPrice2 + dtTable.Rows(i).Item("TotalRetailPrice")
         SumTotalDiscount2 = SumTotalDiscount2 + dtTable.Rows(i).Item("TotalDiscount")
         TotalNetPrice2 = TotalNetPrice2 + (dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("TotalDiscount"))
-        SumResult2 = SumResult2 + dtTable.Rows(i).Item("ServiceCharge")
-        TotalNetPaySum = TotalNetPaySum + (dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("TotalDiscount") + dtTable.Rows(i).Item("ServiceCharge"))
+        SumServiceCharge2 = SumServiceCharge2 + dtTable.Rows(i).Item("ServiceCharge")
+        TotalDueSum2 = TotalDueSum2 + (dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("TotalDiscount") + dtTable.Rows(i).Item("ServiceCharge"))
         SumTotalPay2 = SumTotalPay2 + dtTable.Rows(i).Item("TotalPay")
 
         SumNoCustomer = SumNoCustomer + dtTable.Rows(i).Item("NoCustomer")
         SumTotalPrice = SumTotalPrice + dtTable.Rows(i).Item("TotalRetailPrice")
         SumTotalDiscount = SumTotalDiscount + dtTable.Rows(i).Item("TotalDiscount")
         TotalNetPrice = TotalNetPrice + (dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("TotalDiscount"))
-        SumResult = SumResult + dtTable.Rows(i).Item("ServiceCharge")
-        TotalPaySum = TotalPaySum + (dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("TotalDiscount") + dtTable.Rows(i).Item("ServiceCharge"))
+        SumServiceCharge = SumServiceCharge + dtTable.Rows(i).Item("ServiceCharge")
+        TotalDueSum = TotalDueSum + (dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("TotalDiscount") + dtTable.Rows(i).Item("ServiceCharge"))
         SumTotalPay = SumTotalPay + dtTable.Rows(i).Item("TotalPay")
 
         If i <= dtTable.Rows.Count - 1 Then
@@ -666,8 +666,8 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalPrice1, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalDiscount1, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalNetPrice1, "##,##0.00") & "</td>")
-                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumResult1, "##,##0.00") & "</td>")
-                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalDueSum, "##,##0.00") & "</td>")
+                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumServiceCharge1, "##,##0.00") & "</td>")
+                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalDueSum1, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalPay1, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""left"" class=""smallboldtext"">" & "" & "</td>")
 
@@ -682,8 +682,8 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalPrice2, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalDiscount2, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalNetPrice2, "##,##0.00") & "</td>")
-                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumResult2, "##,##0.00") & "</td>")
-                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalNetPaySum, "##,##0.00") & "</td>")
+                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumServiceCharge2, "##,##0.00") & "</td>")
+                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalDueSum2, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalPay2, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""left"" class=""smallboldtext"">" & "" & "</td>")
                 MyStr = MyStr.Append("</tr>")
@@ -699,8 +699,8 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalPrice, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalDiscount, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalNetPrice, "##,##0.00") & "</td>")
-                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumResult, "##,##0.00") & "</td>")
-                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalPaySum, "##,##0.00") & "</td>")
+                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumServiceCharge, "##,##0.00") & "</td>")
+                MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalDueSum, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalPay, "##,##0.00") & "</td>")
                 MyStr = MyStr.Append("<td align=""left"" class=""smallboldtext"">" & "" & "</td>")
                 MyStr = MyStr.Append("</tr>")
@@ -716,8 +716,8 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
                     MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalPrice1, "##,##0.00") & "</td>")
                     MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalDiscount1, "##,##0.00") & "</td>")
                     MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalNetPrice1, "##,##0.00") & "</td>")
-                    MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumResult1, "##,##0.00") & "</td>")
-                    MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalDueSum, "##,##0.00") & "</td>")
+                    MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumServiceCharge1, "##,##0.00") & "</td>")
+                    MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalDueSum1, "##,##0.00") & "</td>")
                     MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalPay1, "##,##0.00") & "</td>")
                     MyStr = MyStr.Append("<td align=""left"" class=""smallboldtext"">" & "" & "</td>")
                     MyStr = MyStr.Append("</tr>")
@@ -726,8 +726,8 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
                     SumTotalPrice1 = 0
                     SumTotalDiscount1 = 0
                     TotalNetPrice1 = 0
-                    SumResult1 = 0
-                    TotalDueSum = 0
+                    SumServiceCharge1 = 0
+                    TotalDueSum1 = 0
                     SumTotalPay1 = 0
                 End If
                 If dtTable.Rows(i).Item("StaffID") <> dtTable.Rows(i + 1).Item("StaffID") Then
@@ -741,8 +741,8 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
                     MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalPrice2, "##,##0.00") & "</td>")
                     MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalDiscount2, "##,##0.00") & "</td>")
                     MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalNetPrice2, "##,##0.00") & "</td>")
-                    MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumResult2, "##,##0.00") & "</td>")
-                    MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalNetPaySum, "##,##0.00") & "</td>")
+                    MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumServiceCharge2, "##,##0.00") & "</td>")
+                    MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(TotalDueSum2, "##,##0.00") & "</td>")
                     MyStr = MyStr.Append("<td align=""right"" class=""smallboldtext"">" & Format(SumTotalPay2, "##,##0.00") & "</td>")
                     MyStr = MyStr.Append("<td align=""left"" class=""smallboldtext"">" & "" & "</td>")
                     MyStr = MyStr.Append("</tr>")
@@ -751,8 +751,8 @@ Public Function GenPaymentTypeReport(ByVal GrayBGColor As String, ByVal AdminBGC
                     SumTotalPrice2 = 0
                     SumTotalDiscount2 = 0
                     TotalNetPrice2 = 0
-                    SumResult2 = 0
-                    TotalNetPaySum = 0
+                    SumServiceCharge2 = 0
+                    TotalDueSum2 = 0
                     SumTotalPay2 = 0
                 End If
             End If
